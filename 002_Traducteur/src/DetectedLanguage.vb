@@ -1,0 +1,6 @@
+''' <summary>
+''' Language found by detection; it carries only its Code string.
+''' </summary>
+Public Class DetectedLanguage
+    Public Property Code As String
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Language record identified only by its Code string.
+''' </summary>
+Public Class Language
+    Public Property Code As String
+End Class
