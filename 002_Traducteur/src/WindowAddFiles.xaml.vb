@@ -46,7 +46,7 @@ Public Class WindowAddFiles
         Private _FileTraduitLines As String()
         Private _FileTraduitPath As String
         Private _Title As String
-        Private _DateTime As DateTime
+        Private _DateTime As DateTime = Now
 
         Public ReadOnly Property FileLines As String()
             Get
@@ -116,7 +116,7 @@ Public Class WindowAddFiles
             End Set
         End Property
 
-        Public Property ParcourirCommand As RelayCommand
+        Public Property ParcourirCommand As New RelayCommand(AddressOf Parcourir)
 
         Private Sub Parcourir(obj As Object)
             Dim ofd As New OpenFileDialog

@@ -63,14 +63,14 @@ Public Class WindowTrad
 
     Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
         If Keyboard.Modifiers = ModifierKeys.Alt Then
-            ' With Alt held, an event reported as Key.System returns here and never reaches the
-            ' base handler.
-            If e.Key = Key.System Then Exit Sub
-            If e.Key = Key.Left Then
+            ' With Alt held, WPF reports the key as Key.System and the arrow in SystemKey. Any other
+            ' Alt key returns here and never reaches the base handler.
+            If e.SystemKey = Key.Left Then
                 _vm.PreviousCommand.Execute(Nothing)
                 e.Handled = True
                 Exit Sub
             End If
+            If e.Key = Key.System Then Exit Sub
         End If
         MyBase.OnKeyDown(e)
     End Sub
