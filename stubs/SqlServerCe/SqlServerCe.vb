@@ -95,6 +95,7 @@ Public Class SqlCeCommand
 
     ''' <summary>
     ''' SQL Server Compact's words that SQLite reads otherwise, each with what SQLite reads instead.
+    ''' SQLite's text has no length, so widening a column to ntext becomes an empty statement.
     ''' </summary>
     Private Shared ReadOnly _Translations As String(,) = {
         {"\bbigint\s+identity\s+PRIMARY\s+KEY\b", "INTEGER PRIMARY KEY AUTOINCREMENT"},
@@ -103,10 +104,7 @@ Public Class SqlCeCommand
         {"\bINFORMATION_SCHEMA\.INDEXES\b", "(SELECT name AS INDEX_NAME, tbl_name AS TABLE_NAME FROM sqlite_master WHERE type = 'index')"},
         {"^\s*ALTER\s+TABLE\s+\w+\s+ALTER\s+COLUMN\s+\w+\s+ntext\s*$", ""}}
 
-    ''' <summary>
-    ''' SQLite's text has no length, so widening a column to ntext becomes an empty statement.
-    ''' </summary>
-    Friend Shared Function Translate(sql As String) As String
+    Private Shared Function Translate(sql As String) As String
         For i As Integer = 0 To _Translations.GetUpperBound(0)
             sql = Regex.Replace(sql, _Translations(i, 0), _Translations(i, 1), RegexOptions.IgnoreCase)
         Next
