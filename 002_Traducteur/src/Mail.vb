@@ -22,6 +22,7 @@ Public Module Mail
             Dim hr As HttpWebRequest = ar.AsyncState
             Dim res As HttpWebResponse = hr.EndGetResponse(ar)
             Dim statut As HttpStatusCode = res.StatusCode
+            res.Close()
         Catch ex As Exception
         End Try
     End Sub

@@ -37,7 +37,7 @@ Partial Public Class MainWindow
         End If
 
         'Vérification et mise à jour éventuelle de la base
-        MajBase()
+        If MajBase() = False Then Return
 
         'Affiche la version en titre et début de bare de menu
         Me.Title = "Traducteur v" & _Version
@@ -99,7 +99,7 @@ Partial Public Class MainWindow
     ''' then raised to 1.6, and the step for the read version runs last. A 1.1 base ends as 1.61
     ''' with the PcInfosSended column. A 1.61 base matches no case and is left unchanged.
     ''' </summary>
-    Private Shared Sub MajBase()
+    Private Shared Function MajBase() As Boolean
         Try
             Using db = New DbData
 
@@ -132,12 +132,14 @@ Partial Public Class MainWindow
                 MajBase(majversion)
 
             End Using
+            Return True
         Catch ex As Exception
             GestionErreur.Trace(ex)
             MsgBox("Erreur mise à jour de la base de données")
             Application.Current.Shutdown()
+            Return False
         End Try
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Runs one upgrade step only. The Select does not fall through, so the caller must call it

@@ -42,16 +42,20 @@ Public Class WindowAddFiles
 
         Private _ThreadLoadFile As Thread
         Private _FileLines As String()
+        Private _FileLinesError As Exception
         Private _FilePath As String
         Private _FileTraduitLines As String()
+        Private _FileTraduitLinesError As Exception
         Private _FileTraduitPath As String
         Private _Title As String
         Private _DateTime As DateTime = Now
 
         Public ReadOnly Property FileLines As String()
             Get
-                ' Waits for the read thread started by the FilePath setter, polling every 5 ms.
+                ' Waits for the read thread started by the FilePath setter, polling every 5 ms. A
+                ' failed read is thrown here, for Valider to report.
                 While _FileLines Is Nothing
+                    If _FileLinesError IsNot Nothing Then Throw _FileLinesError
                     Thread.Sleep(5)
                 End While
                 Return _FileLines
@@ -64,6 +68,10 @@ Public Class WindowAddFiles
             End Get
             Set(value As String)
                 _FilePath = value
+                ' Cleared before the read starts, so the getter waits for it instead of returning
+                ' the previous file's lines.
+                _FileLines = Nothing
+                _FileLinesError = Nothing
                 OnPropertyChanged("FilePath")
                 ' Each new path starts its own read thread, so choosing a file does not block the
                 ' window.
@@ -79,6 +87,7 @@ Public Class WindowAddFiles
                 If _FileTraduitPath = "" Then Return Nothing
 
                 While _FileTraduitLines Is Nothing
+                    If _FileTraduitLinesError IsNot Nothing Then Throw _FileTraduitLinesError
                     Thread.Sleep(5)
                 End While
 
@@ -92,6 +101,8 @@ Public Class WindowAddFiles
             End Get
             Set(value As String)
                 _FileTraduitPath = value
+                _FileTraduitLines = Nothing
+                _FileTraduitLinesError = Nothing
                 OnPropertyChanged("FileTraduitPath")
                 _ThreadLoadFile = New Thread(AddressOf Me.LoadTraduitFile)
                 _ThreadLoadFile.Start()
@@ -133,15 +144,24 @@ Public Class WindowAddFiles
         End Sub
 
         Private Sub LoadFile()
-            ' Cleared first so the getter waits for this read instead of returning the previous
-            ' file's lines.
-            _FileLines = Nothing
-            _FileLines = IO.File.ReadAllLines(FilePath)
+            ' A read that ends after a newer path was chosen leaves that path's result alone.
+            Dim path = FilePath
+            Try
+                Dim lines = IO.File.ReadAllLines(path)
+                If path = FilePath Then _FileLines = lines
+            Catch ex As Exception
+                If path = FilePath Then _FileLinesError = ex
+            End Try
         End Sub
 
         Private Sub LoadTraduitFile()
-            _FileTraduitLines = Nothing
-            _FileTraduitLines = IO.File.ReadAllLines(FileTraduitPath)
+            Dim path = FileTraduitPath
+            Try
+                Dim lines = IO.File.ReadAllLines(path)
+                If path = FileTraduitPath Then _FileTraduitLines = lines
+            Catch ex As Exception
+                If path = FileTraduitPath Then _FileTraduitLinesError = ex
+            End Try
         End Sub
 
     End Class

@@ -80,10 +80,10 @@ Public Class WindowTrad
         Try
             For Each oti In _OngletsTrads
 
-                ' A tab whose page has not loaded a document yet is skipped.
+                ' A tab whose page has not loaded a document or its source box yet is skipped.
                 If oti.Wb.Document Is Nothing Then Continue For
                 If DirectCast(oti.Wb.Document, HTMLDocumentClass).getElementById(oti.IdSource) Is Nothing Then
-                    Exit Sub
+                    Continue For
                 End If
 
                 DirectCast(oti.Wb.Document, HTMLDocumentClass).getElementById(oti.IdSource).innerText = texte
