@@ -14,7 +14,7 @@ Public Class Form1
         Me.ProgressBar1.Value = e.ProgressPercentage
     End Sub
 
-    Private Sub _wc_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.Net.DownloadDataCompletedEventArgs) Handles _wc.DownloadDataCompleted
+    Private Sub _wc_DownloadDataCompleted(ByVal sender As Object, ByVal e As System.Net.DownloadDataCompletedEventArgs) Handles _wc.DownloadDataCompleted
         Try
             With e
                 Try
