@@ -21,7 +21,6 @@ Public Module Mail
         Try
             Dim hr As HttpWebRequest = ar.AsyncState
             Dim res As HttpWebResponse = hr.EndGetResponse(ar)
-            Dim statut As HttpStatusCode = res.StatusCode
             res.Close()
         Catch ex As Exception
         End Try
