@@ -21,7 +21,7 @@ Public Class DatabaseTests
     End Function
 
     ''' <summary>
-    ''' T1: CreateBase, then MajBase's steps on the new base, each run while MajBase's own reader
+    ''' CreateBase, then MajBase's steps on the new base, each run while MajBase's own reader
     ''' is open; a second start finds the table and the index, and version 1.61.
     ''' </summary>
     <Fact>
@@ -65,7 +65,7 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
-    ''' T4 to T8: File.AddFile's transaction (rolled back, then committed and its id read back),
+    ''' File.AddFile's transaction (rolled back, then committed and its id read back),
     ''' its lines loaded, a translation typed, proposed again by SearchSame, and the file deleted.
     ''' </summary>
     <Fact>

@@ -1,7 +1,7 @@
 Public Class UpdateTests
 
     ''' <summary>
-    ''' U1: the updater, run under Mono in the display that the test run is given, downloads
+    ''' The updater, run under Mono in the display that the test run is given, downloads
     ''' Traducteur.exe through the stand-in, writes it beside itself, starts it and closes.
     ''' </summary>
     <Fact>
@@ -27,7 +27,7 @@ Public Class UpdateTests
     End Sub
 
     ''' <summary>
-    ''' T3: an error traced by Traducteur reaches the report host's mail.php with its type and message.
+    ''' An error traced by Traducteur reaches the report host's mail.php with its type and message.
     ''' </summary>
     <Fact>
     Public Sub TracedErrorIsSentToTheReportHost()
